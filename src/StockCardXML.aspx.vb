@@ -780,13 +780,13 @@ Public Class Inventory_DataXML_StockCardXML
                 writer.WriteStartElement("row")
                 ' Row ids are the zero-based position in the table.
                 writer.WriteAttributeString("id", i.ToString)
-                writer.WriteElementString("cell", dtStockData(i)("Date").ToString())
-                writer.WriteElementString("cell", dtStockData(i)("DocumentNo").ToString())
-                writer.WriteElementString("cell", dtStockData(i)("Detail").ToString())
-                writer.WriteElementString("cell", dtStockData(i)("Receive").ToString())
-                writer.WriteElementString("cell", dtStockData(i)("Spend").ToString())
-                writer.WriteElementString("cell", dtStockData(i)("Remain").ToString())
-                writer.WriteElementString("cell", dtStockData(i)("LineType").ToString())
+                writer.WriteElementString("cell", dtStockData.Rows(i)("Date").ToString())
+                writer.WriteElementString("cell", dtStockData.Rows(i)("DocumentNo").ToString())
+                writer.WriteElementString("cell", dtStockData.Rows(i)("Detail").ToString())
+                writer.WriteElementString("cell", dtStockData.Rows(i)("Receive").ToString())
+                writer.WriteElementString("cell", dtStockData.Rows(i)("Spend").ToString())
+                writer.WriteElementString("cell", dtStockData.Rows(i)("Remain").ToString())
+                writer.WriteElementString("cell", dtStockData.Rows(i)("LineType").ToString())
                 writer.WriteEndElement()
             Next
         End If
@@ -822,11 +822,11 @@ Public Class Inventory_DataXML_StockCardXML
             For i = 0 To dtStockData.Rows.Count - 1
                 writer.WriteStartElement("row")
                 writer.WriteAttributeString("id", i.ToString)
-                writer.WriteElementString("cell", dtStockData(i)("DocumentDate").ToString())
-                writer.WriteElementString("cell", dtStockData(i)("DocumentNumber").ToString())
-                writer.WriteElementString("cell", dtStockData(i)("MovementAmount").ToString())
-                writer.WriteElementString("cell", dtStockData(i)("CurrentAmount").ToString())
-                writer.WriteElementString("cell", dtStockData(i)("UnitName").ToString())
+                writer.WriteElementString("cell", dtStockData.Rows(i)("DocumentDate").ToString())
+                writer.WriteElementString("cell", dtStockData.Rows(i)("DocumentNumber").ToString())
+                writer.WriteElementString("cell", dtStockData.Rows(i)("MovementAmount").ToString())
+                writer.WriteElementString("cell", dtStockData.Rows(i)("CurrentAmount").ToString())
+                writer.WriteElementString("cell", dtStockData.Rows(i)("UnitName").ToString())
                 writer.WriteEndElement()
             Next
         End If

@@ -1,0 +1,1 @@
+<%@ Page AutoEventWireup="false" Inherits="Inventory_DataXML_StockCardXML" %>
