@@ -10,7 +10,7 @@ mkdir -p "$run"
 for pid in "$run"/*.pid; do [ -f "$pid" ] && kill "$(cat "$pid")" 2>/dev/null; rm -f "$pid"; done
 [ "$1" = stop ] && exit 0
 
-service mariadb start >/dev/null
+service mariadb start >"$run/mariadb.log" 2>&1 || { cat "$run/mariadb.log"; exit 1; }
 mysql -uroot < db/schema.sql
 dotnet build src/App.vbproj -nologo -v q >"$run/build.log" || { cat "$run/build.log"; exit 1; }
 

@@ -189,7 +189,7 @@ Namespace POSInventoryStockCardModule
         ''' fraction stays on the stock unit, and 0 gives "0 Piece".
         ''' </summary>
         Public Function MaterialAmountInProperUnit(ByVal objDB As CDBUtil, ByVal objCnn As MySqlConnection, ByVal materialID As Integer, ByVal amount As Decimal) As String
-            Dim dtUnit As DataTable = objDB.List("SELECT UnitName,UnitAmount FROM MaterialUnit WHERE MaterialID=@MaterialID AND UnitAmount>1" & _
+            Dim dtUnit As DataTable = objDB.List("SELECT UnitName,UnitAmount FROM MaterialUnit WHERE MaterialID=@MaterialID" & _
                                                  " UNION ALL SELECT UnitName,1 FROM Materials WHERE MaterialID=@MaterialID ORDER BY UnitAmount DESC", _
                                                  objCnn, New MySqlParameter("@MaterialID", materialID))
             Dim remainAmount As Decimal = Math.Abs(amount)
