@@ -192,7 +192,7 @@ Public Class Inventory_DataXML_StockCardXML
                 str += "<option value=""" & dt.Rows(i).Item("MaterialDeptID") & """>" & dt.Rows(i).Item("MaterialDeptName") & "</option>"
             Next
         End If
-
+        Response.Write(str)
     End Sub
 
     ''' <summary>
@@ -534,14 +534,13 @@ Public Class Inventory_DataXML_StockCardXML
         Dim strSessionID As String = Session.SessionID
         Dim strResultSearch As String = ""
         ' New DateTime throws ArgumentOutOfRangeException for an impossible date, such as day 31
-        ' of month 4 or a zero part. Both dates are built before the Try, so that error is not
-        ' swallowed here.
+        ' of month 4 or a zero part. Both dates are built before the Try.
         dateFrom = New DateTime(yearFrom, monthFrom, dayFrom)
         Dim dateTo As New DateTime(yearTo, monthTo, dayTo)
 
-        ' Any failure inside this Try is swallowed with no output. PrepareColumns writes the grid
-        ' in one Response.Write at its end, so the response holds either the whole grid or nothing
-        ' from this method.
+        ' Any failure inside this Try is raised again, so the request fails. PrepareColumns writes
+        ' the grid in one Response.Write at its end, so the response holds either the whole grid or
+        ' nothing from this method.
         Try 'Prepare for data columns
             dtStockColumns = StockCardModule.StockCardViewColumn(objDB, objCnn)
             dtStockData = StockCardModule.StockcardViewDetail(objDB, objCnn, dtStockColumns, selectGroupType, False, _
@@ -555,7 +554,7 @@ Public Class Inventory_DataXML_StockCardXML
             Session("dtStockColumns") = dtStockColumns
             Session("dtStockData") = dtStockData
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub
@@ -796,8 +795,8 @@ Public Class Inventory_DataXML_StockCardXML
         writer.Flush()
 
         ' Response.End ends the request by raising a ThreadAbortException, so nothing after the
-        ' call to this method runs. In ShowStockcardDetail the empty Catch sees that exception,
-        ' but the runtime raises it again at the end of the Catch, so the request still ends.
+        ' call to this method runs. In ShowStockcardDetail the Catch raises that exception again,
+        ' so the request still ends.
         Response.End()
     End Sub
 
@@ -871,8 +870,8 @@ Public Class Inventory_DataXML_StockCardXML
     Private Sub ShowStockcardDetail(ByVal groupOFInvID As String, ByVal viewDocumenttypeGroupID As String, ByVal materialID As Integer, ByVal dayFrom As Integer, ByVal monthFrom As Integer, _
                                ByVal yearFrom As Integer, ByVal dayTo As Integer, ByVal monthTo As Integer, ByVal yearTo As Integer, ByVal langID As Integer)
         Try
-            ' Unlike StockCardData, an impossible date here is caught by the empty Catch below, so
-            ' the response is empty rather than an error.
+            ' An impossible date here is caught by the Catch below, which
+            ' raises it again, so the request fails.
             Dim dateFrom As New DateTime(yearFrom, monthFrom, dayFrom)
             Dim dateTo As New DateTime(yearTo, monthTo, dayTo)
             Dim dt As New DataTable
@@ -944,7 +943,7 @@ Public Class Inventory_DataXML_StockCardXML
                                 dr("DocumentNumber") = objRow(k).Item("DocumentNumber") & "(" & objRow(k).Item("DocumentTypeName") & ")"
                                 dr("MovementAmount") = objRow(k).Item("MovementAmount")
                                 dr("CurrentAmount") = Format(remainAmount + objRow(k).Item("MovementAmount"), "#,##0.00")
-                                dr("UnitName") = dt.Rows(k).Item("UnitName")
+                                dr("UnitName") = objRow(k).Item("UnitName")
                                 remainAmount += objRow(k).Item("MovementAmount")
                                 paramAmount += objRow(k).Item("MovementAmount")
                             End If
@@ -1048,7 +1047,7 @@ Public Class Inventory_DataXML_StockCardXML
 
 
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub
