@@ -59,7 +59,7 @@ Namespace POSInventoryStockCardModule
             Dim headingID As Integer = -1
             For i = 0 To dtMaterial.Rows.Count - 1
                 Dim criteria As String = "MaterialID=" & dtMaterial.Rows(i).Item("MaterialID")
-                If materialHasMovement And dtMovement.Select(criteria & " AND InPeriod=1").Length = 0 Then Continue For
+                If materialHasMovement AndAlso dtMovement.Select(criteria & " AND InPeriod=1").Length = 0 Then Continue For
                 Dim periodAmount As Decimal = SumMovement(dtMovement, criteria & " AND InPeriod=1")
 
                 AddHeading(dtStockData, dtMaterial.Rows(i), selectGroupType, headingID)

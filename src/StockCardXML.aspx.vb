@@ -870,8 +870,8 @@ Public Class Inventory_DataXML_StockCardXML
     Private Sub ShowStockcardDetail(ByVal groupOFInvID As String, ByVal viewDocumenttypeGroupID As String, ByVal materialID As Integer, ByVal dayFrom As Integer, ByVal monthFrom As Integer, _
                                ByVal yearFrom As Integer, ByVal dayTo As Integer, ByVal monthTo As Integer, ByVal yearTo As Integer, ByVal langID As Integer)
         Try
-            ' An impossible date here is caught by the Catch below, which
-            ' raises it again, so the request fails.
+            ' An impossible date here is caught by the Catch below, which raises it again, so the
+            ' request fails.
             Dim dateFrom As New DateTime(yearFrom, monthFrom, dayFrom)
             Dim dateTo As New DateTime(yearTo, monthTo, dayTo)
             Dim dt As New DataTable
