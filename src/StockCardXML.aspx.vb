@@ -955,24 +955,24 @@ Public Class Inventory_DataXML_StockCardXML
                         ' result of MaterialAmountInProperUnit for the same amount.
                         dr = dtStockData.NewRow
                         dr("DocumentDate") = initAmount
-                        dr("DocumentNumber") = Format(CDec(openAmount), "#,##0.00")
-                        dr("MovementAmount") = StockCardModule.MaterialAmountInProperUnit(objDB, objCnn, materialID, CDec(openAmount))
+                        dr("DocumentNumber") = Format(openAmount, "#,##0.00")
+                        dr("MovementAmount") = StockCardModule.MaterialAmountInProperUnit(objDB, objCnn, materialID, openAmount)
                         dr("CurrentAmount") = ""
                         dr("UnitName") = ""
                         dtStockData.Rows.Add(dr)
 
                         dr = dtStockData.NewRow
                         dr("DocumentDate") = movementAmount
-                        dr("DocumentNumber") = Format(CDec(paramAmount), "#,##0.00")
-                        dr("MovementAmount") = StockCardModule.MaterialAmountInProperUnit(objDB, objCnn, materialID, CDec(paramAmount))
+                        dr("DocumentNumber") = Format(paramAmount, "#,##0.00")
+                        dr("MovementAmount") = StockCardModule.MaterialAmountInProperUnit(objDB, objCnn, materialID, paramAmount)
                         dr("CurrentAmount") = ""
                         dr("UnitName") = ""
                         dtStockData.Rows.Add(dr)
 
                         dr = dtStockData.NewRow
                         dr("DocumentDate") = remainAmount2
-                        dr("DocumentNumber") = Format(CDec(remainAmount), "#,##0.00")
-                        dr("MovementAmount") = StockCardModule.MaterialAmountInProperUnit(objDB, objCnn, materialID, CDec(remainAmount))
+                        dr("DocumentNumber") = Format(remainAmount, "#,##0.00")
+                        dr("MovementAmount") = StockCardModule.MaterialAmountInProperUnit(objDB, objCnn, materialID, remainAmount)
                         dr("CurrentAmount") = ""
                         dr("UnitName") = ""
                         dtStockData.Rows.Add(dr)
@@ -1016,24 +1016,24 @@ Public Class Inventory_DataXML_StockCardXML
 
                         dr = dtStockData.NewRow
                         dr("DocumentDate") = initAmount
-                        dr("DocumentNumber") = Format(CDec(openAmount), "#,##0.00")
-                        dr("MovementAmount") = StockCardModule.MaterialAmountInProperUnit(objDB, objCnn, materialID, CDec(openAmount))
+                        dr("DocumentNumber") = Format(openAmount, "#,##0.00")
+                        dr("MovementAmount") = StockCardModule.MaterialAmountInProperUnit(objDB, objCnn, materialID, openAmount)
                         dr("CurrentAmount") = ""
                         dr("UnitName") = ""
                         dtStockData.Rows.Add(dr)
 
                         dr = dtStockData.NewRow
                         dr("DocumentDate") = movementAmount
-                        dr("DocumentNumber") = Format(CDec(paramAmount), "#,##0.00")
-                        dr("MovementAmount") = StockCardModule.MaterialAmountInProperUnit(objDB, objCnn, materialID, CDec(paramAmount))
+                        dr("DocumentNumber") = Format(paramAmount, "#,##0.00")
+                        dr("MovementAmount") = StockCardModule.MaterialAmountInProperUnit(objDB, objCnn, materialID, paramAmount)
                         dr("CurrentAmount") = ""
                         dr("UnitName") = ""
                         dtStockData.Rows.Add(dr)
 
                         dr = dtStockData.NewRow
                         dr("DocumentDate") = remainAmount2
-                        dr("DocumentNumber") = Format(CDec(remainAmount), "#,##0.00")
-                        dr("MovementAmount") = StockCardModule.MaterialAmountInProperUnit(objDB, objCnn, materialID, CDec(remainAmount))
+                        dr("DocumentNumber") = Format(remainAmount, "#,##0.00")
+                        dr("MovementAmount") = StockCardModule.MaterialAmountInProperUnit(objDB, objCnn, materialID, remainAmount)
                         dr("CurrentAmount") = ""
                         dr("UnitName") = ""
                         dtStockData.Rows.Add(dr)
