@@ -281,7 +281,6 @@ Public Class Inventory_DataXML_StockCardXML
         selectStockcardInfo += "</stockdata>"
 
         'Query Data success lets print the headers to the browser
-        Dim sb As New StringBuilder
 
 
         Dim htmlStr As String = ""
@@ -327,9 +326,8 @@ Public Class Inventory_DataXML_StockCardXML
         htmlStr += "});"
         htmlStr += "</script>"
 
-        sb.Append(htmlStr)
 
-        Response.Write(sb.ToString())
+        Response.Write(htmlStr)
     End Sub
 
     ''' <summary>
@@ -411,7 +409,6 @@ Public Class Inventory_DataXML_StockCardXML
         selectStockcardInfo += "</stockdata>"
 
         'Query Data success lets print the headers to the browser
-        Dim sb As New StringBuilder
 
 
         Dim htmlStr As String = ""
@@ -449,9 +446,8 @@ Public Class Inventory_DataXML_StockCardXML
 
         htmlStr += "</script>"
 
-        sb.Append(htmlStr)
 
-        Response.Write(sb.ToString())
+        Response.Write(htmlStr)
 
 
     End Sub
