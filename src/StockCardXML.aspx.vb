@@ -874,7 +874,7 @@ Public Class Inventory_DataXML_StockCardXML
             Dim dtStockData As New DataTable
             Dim dr As DataRow
             Dim openAmount As Decimal = 0
-            Dim paramAmount As Decimal = 0
+            Dim movementTotal As Decimal = 0
             Dim remainAmount As Decimal = 0
             Dim objRow() As DataRow
             Dim criteria As String
@@ -895,17 +895,17 @@ Public Class Inventory_DataXML_StockCardXML
             If StockCardModule.CreateStockCardEachMaterailForBackOffice(objDB, objCnn, groupOFInvID, dayFrom, monthFrom, yearFrom, dayTo, monthTo, _
                                                         yearTo, materialID, 2, strSessionID, dt, strResultText) Then
 
-                Dim initAmount As String
-                Dim movementAmount As String
-                Dim remainAmount2 As String
+                Dim initAmountText As String
+                Dim movementAmountText As String
+                Dim remainAmountText As String
                 If langID = 1 Then
-                    initAmount = "Init Qty."
-                    movementAmount = "Movement Qty."
-                    remainAmount2 = "Remain Qty."
+                    initAmountText = "Init Qty."
+                    movementAmountText = "Movement Qty."
+                    remainAmountText = "Remain Qty."
                 Else
-                    initAmount = "จำนวนวัตถุดิบตั้งต้น"
-                    movementAmount = "จำนวนที่มีการเคลื่อนไหว"
-                    remainAmount2 = "จำนวนคงเหลือ"
+                    initAmountText = "จำนวนวัตถุดิบตั้งต้น"
+                    movementAmountText = "จำนวนที่มีการเคลื่อนไหว"
+                    remainAmountText = "จำนวนคงเหลือ"
                 End If
 
 
@@ -941,7 +941,7 @@ Public Class Inventory_DataXML_StockCardXML
                                 dr("CurrentAmount") = Format(remainAmount + objRow(k).Item("MovementAmount"), "#,##0.00")
                                 dr("UnitName") = objRow(k).Item("UnitName")
                                 remainAmount += objRow(k).Item("MovementAmount")
-                                paramAmount += objRow(k).Item("MovementAmount")
+                                movementTotal += objRow(k).Item("MovementAmount")
                             End If
                             dtStockData.Rows.Add(dr)
                         Next
@@ -950,7 +950,7 @@ Public Class Inventory_DataXML_StockCardXML
                         ' movements and final balance. Each shows the amount formatted and the
                         ' result of MaterialAmountInProperUnit for the same amount.
                         dr = dtStockData.NewRow
-                        dr("DocumentDate") = initAmount
+                        dr("DocumentDate") = initAmountText
                         dr("DocumentNumber") = Format(openAmount, "#,##0.00")
                         dr("MovementAmount") = StockCardModule.MaterialAmountInProperUnit(objDB, objCnn, materialID, openAmount)
                         dr("CurrentAmount") = ""
@@ -958,15 +958,15 @@ Public Class Inventory_DataXML_StockCardXML
                         dtStockData.Rows.Add(dr)
 
                         dr = dtStockData.NewRow
-                        dr("DocumentDate") = movementAmount
-                        dr("DocumentNumber") = Format(paramAmount, "#,##0.00")
-                        dr("MovementAmount") = StockCardModule.MaterialAmountInProperUnit(objDB, objCnn, materialID, paramAmount)
+                        dr("DocumentDate") = movementAmountText
+                        dr("DocumentNumber") = Format(movementTotal, "#,##0.00")
+                        dr("MovementAmount") = StockCardModule.MaterialAmountInProperUnit(objDB, objCnn, materialID, movementTotal)
                         dr("CurrentAmount") = ""
                         dr("UnitName") = ""
                         dtStockData.Rows.Add(dr)
 
                         dr = dtStockData.NewRow
-                        dr("DocumentDate") = remainAmount2
+                        dr("DocumentDate") = remainAmountText
                         dr("DocumentNumber") = Format(remainAmount, "#,##0.00")
                         dr("MovementAmount") = StockCardModule.MaterialAmountInProperUnit(objDB, objCnn, materialID, remainAmount)
                         dr("CurrentAmount") = ""
@@ -1004,14 +1004,14 @@ Public Class Inventory_DataXML_StockCardXML
                                 dr("CurrentAmount") = Format(remainAmount + dt.Rows(i).Item("MovementAmount"), "#,##0.00")
                                 dr("UnitName") = dt.Rows(i).Item("UnitName")
                                 remainAmount += dt.Rows(i).Item("MovementAmount")
-                                paramAmount += dt.Rows(i).Item("MovementAmount")
+                                movementTotal += dt.Rows(i).Item("MovementAmount")
                             End If
 
                             dtStockData.Rows.Add(dr)
                         Next
 
                         dr = dtStockData.NewRow
-                        dr("DocumentDate") = initAmount
+                        dr("DocumentDate") = initAmountText
                         dr("DocumentNumber") = Format(openAmount, "#,##0.00")
                         dr("MovementAmount") = StockCardModule.MaterialAmountInProperUnit(objDB, objCnn, materialID, openAmount)
                         dr("CurrentAmount") = ""
@@ -1019,15 +1019,15 @@ Public Class Inventory_DataXML_StockCardXML
                         dtStockData.Rows.Add(dr)
 
                         dr = dtStockData.NewRow
-                        dr("DocumentDate") = movementAmount
-                        dr("DocumentNumber") = Format(paramAmount, "#,##0.00")
-                        dr("MovementAmount") = StockCardModule.MaterialAmountInProperUnit(objDB, objCnn, materialID, paramAmount)
+                        dr("DocumentDate") = movementAmountText
+                        dr("DocumentNumber") = Format(movementTotal, "#,##0.00")
+                        dr("MovementAmount") = StockCardModule.MaterialAmountInProperUnit(objDB, objCnn, materialID, movementTotal)
                         dr("CurrentAmount") = ""
                         dr("UnitName") = ""
                         dtStockData.Rows.Add(dr)
 
                         dr = dtStockData.NewRow
-                        dr("DocumentDate") = remainAmount2
+                        dr("DocumentDate") = remainAmountText
                         dr("DocumentNumber") = Format(remainAmount, "#,##0.00")
                         dr("MovementAmount") = StockCardModule.MaterialAmountInProperUnit(objDB, objCnn, materialID, remainAmount)
                         dr("CurrentAmount") = ""
