@@ -50,7 +50,7 @@ Namespace POSInventoryStockCardModule
                                             ByVal reserved1 As Integer, ByVal reserved2 As Integer, ByVal reserved3 As Integer, ByVal reserved4 As Integer, _
                                             ByVal strSessionID As String, ByVal langID As Integer, ByRef strResultSearch As String) As DataTable
             Dim dtMaterial As DataTable = ListMaterial(objDB, objCnn, materialGroupId, materialDeptId, materialCode)
-            Dim dtMovement As DataTable = ListMovement(objDB, objCnn, groupOfInvId, dateFrom, dateTo, langID)
+            Dim dtMovement As DataTable = ListMovement(objDB, objCnn, groupOfInvId, -1, dateFrom, dateTo, langID)
             Dim dtStockData As DataTable = dtMaterial.Clone
             For j = 0 To dtStockColumns.Rows.Count - 1
                 dtStockData.Columns.Add(dtStockColumns.Rows(j).Item("ColumnName"), GetType(Decimal))
@@ -93,7 +93,7 @@ Namespace POSInventoryStockCardModule
                                                      ByVal reserved1 As Integer, ByVal reserved2 As Integer, ByVal reserved3 As Integer, ByVal reserved4 As Integer, _
                                                      ByVal langID As Integer, ByVal strSessionID As String, ByRef dt As DataTable, ByRef strResultSearch As String)
             Dim dtMaterial As DataTable = ListMaterial(objDB, objCnn, materialGroupId, materialDeptId, materialCode)
-            Dim dtMovement As DataTable = ListMovement(objDB, objCnn, groupOfInvId, New DateTime(yearFrom, monthFrom, dayFrom), New DateTime(yearTo, monthTo, dayTo), langID)
+            Dim dtMovement As DataTable = ListMovement(objDB, objCnn, groupOfInvId, -1, New DateTime(yearFrom, monthFrom, dayFrom), New DateTime(yearTo, monthTo, dayTo), langID)
             dt = dtMaterial.Clone
             dt.Columns.Add("LineType", GetType(Integer))
             dt.Columns.Add("DocumentDate", GetType(DateTime))
@@ -163,7 +163,7 @@ Namespace POSInventoryStockCardModule
                 Return False
             End If
             Dim unitName As String = dtMaterial.Rows(0).Item("UnitName")
-            Dim dtMovement As DataTable = ListMovement(objDB, objCnn, groupOfInvId, New DateTime(yearFrom, monthFrom, dayFrom), New DateTime(yearTo, monthTo, dayTo), langID)
+            Dim dtMovement As DataTable = ListMovement(objDB, objCnn, groupOfInvId, materialID, New DateTime(yearFrom, monthFrom, dayFrom), New DateTime(yearTo, monthTo, dayTo), langID)
             Dim criteria As String = "MaterialID=" & materialID
 
             dt = New DataTable
@@ -227,17 +227,19 @@ Namespace POSInventoryStockCardModule
 
         ''' <summary>
         ''' Every document line of the inventory up to the end of dateTo, in date order, with its
-        ''' signed MovementAmount and InPeriod 1 when it falls on or after dateFrom.
+        ''' signed MovementAmount and InPeriod 1 when it falls on or after dateFrom. A materialID of
+        ''' -1 keeps every material.
         ''' </summary>
-        Private Function ListMovement(ByVal objDB As CDBUtil, ByVal objCnn As MySqlConnection, ByVal groupOfInvId As String, _
+        Private Function ListMovement(ByVal objDB As CDBUtil, ByVal objCnn As MySqlConnection, ByVal groupOfInvId As String, ByVal materialID As Integer, _
                                       ByVal dateFrom As DateTime, ByVal dateTo As DateTime, ByVal langID As Integer) As DataTable
             Dim sql As String = "SELECT dd.MaterialID,d.DocumentID,d.DocumentDate,d.DocumentNumber,d.DocumentTypeID,t.DocumentTypeName,t.DocumentTypeGroupID," & _
                                 "dd.Amount*t.MovementInStock AS MovementAmount,d.DocumentDate>=@DateFrom AS InPeriod" & _
                                 " FROM DocumentDetail dd INNER JOIN Document d ON d.DocumentID=dd.DocumentID" & _
                                 " INNER JOIN documenttype t ON t.DocumentTypeID=d.DocumentTypeID AND t.LangID=@LangID" & _
-                                " WHERE d.ProductLevelID=@ProductLevelID AND d.DocumentDate<@DateTo ORDER BY d.DocumentDate,d.DocumentID"
+                                " WHERE d.ProductLevelID=@ProductLevelID AND d.DocumentDate<@DateTo AND (@MaterialID=-1 OR dd.MaterialID=@MaterialID)" & _
+                                " ORDER BY d.DocumentDate,d.DocumentID"
             Return objDB.List(sql, objCnn, New MySqlParameter("@DateFrom", dateFrom.Date), New MySqlParameter("@DateTo", dateTo.Date.AddDays(1)), _
-                              New MySqlParameter("@LangID", langID), New MySqlParameter("@ProductLevelID", groupOfInvId))
+                              New MySqlParameter("@LangID", langID), New MySqlParameter("@ProductLevelID", groupOfInvId), New MySqlParameter("@MaterialID", materialID))
         End Function
 
         Private Function SumMovement(ByVal dtMovement As DataTable, ByVal criteria As String) As Decimal
